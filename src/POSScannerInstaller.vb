@@ -12,7 +12,7 @@ Public Class POSScannerInstaller
 
     ' Configure Custom Variables and Objects
     Private Property Barcode As PictureBox = New PictureBox With {.Name = "PbBarCode", .Width = 300, .Height = 113, .Top = 50, .Left = 100, .ImageLocation = "Barcode.Png"}
-    Private Property COMChangeFailed As Boolean = True
+    Private Property COMChangeFailed As Boolean = False
     Private Property ConfigFailed As Boolean = False
     ''' <summary>
     ''' When True, the driver install, the COM port change and the configuration update are all

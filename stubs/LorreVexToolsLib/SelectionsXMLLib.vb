@@ -1,0 +1,38 @@
+' Stand-in for the maker's LorreVexToolsLib SelectionsXMLLib, which no registry serves: reads and
+' writes a selections file as section -> item -> field -> value, one element for each, e.g.
+' <Selections Writer="..."><POSDetails><POS01><Scanner>True</Scanner></POS01></POSDetails></Selections>
+
+Public Class SelectionsXMLLib
+
+    Public Function ReadSelections(FilePath As String) As Dictionary(Of String, SortedDictionary(Of String, SortedDictionary(Of String, String)))
+        Dim Data As New Dictionary(Of String, SortedDictionary(Of String, SortedDictionary(Of String, String)))
+        Using Reader As New StreamReader(FilePath)
+            For Each Section As XElement In XDocument.Load(Reader).Root.Elements
+                Data(Section.Name.LocalName) = New SortedDictionary(Of String, SortedDictionary(Of String, String))
+                For Each Item As XElement In Section.Elements
+                    Data(Section.Name.LocalName)(Item.Name.LocalName) = New SortedDictionary(Of String, String)
+                    For Each Field As XElement In Item.Elements
+                        Data(Section.Name.LocalName)(Item.Name.LocalName)(Field.Name.LocalName) = Field.Value
+                    Next
+                Next
+            Next
+        End Using
+        Return Data
+    End Function
+
+    ' Writer names the program that wrote the file; it is kept as the root's Writer attribute.
+    Public Sub WriteSelections(Data As Dictionary(Of String, SortedDictionary(Of String, SortedDictionary(Of String, String))), Writer As String, FilePath As String)
+        Dim Root As New XElement("Selections", New XAttribute("Writer", Writer))
+        For Each Section In Data
+            Dim SectionElement As New XElement(Section.Key)
+            For Each Item In Section.Value
+                SectionElement.Add(New XElement(Item.Key, Item.Value.Select(Function(Field) New XElement(Field.Key, Field.Value))))
+            Next
+            Root.Add(SectionElement)
+        Next
+        Using FileWriter As New StreamWriter(FilePath)
+            Root.Save(FileWriter)
+        End Using
+    End Sub
+
+End Class
