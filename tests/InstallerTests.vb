@@ -9,17 +9,15 @@ Public Class InstallerTests
 
     ' Mono's message loop ends on the thread that made its first window: every run is made there.
     Private Shared ReadOnly Runs As New BlockingCollection(Of Action)
-    Private Shared ReadOnly Program As Threading.Thread = StartProgramThread()
 
-    Private Shared Function StartProgramThread() As Threading.Thread
-        Dim Thread As New Threading.Thread(Sub()
-                                               For Each Work In Runs.GetConsumingEnumerable
-                                                   Work()
-                                               Next
-                                           End Sub) With {.IsBackground = True}
-        Thread.Start()
-        Return Thread
-    End Function
+    Shared Sub New()
+        Dim Program As New Threading.Thread(Sub()
+                                                For Each Work In Runs.GetConsumingEnumerable
+                                                    Work()
+                                                Next
+                                            End Sub) With {.IsBackground = True}
+        Program.Start()
+    End Sub
 
     ' Each test starts on a POS with no scanner, the sample selections file and no log.
     Public Sub New()

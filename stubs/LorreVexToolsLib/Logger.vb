@@ -4,9 +4,10 @@ Public Class Logger
 
     Private Writer As StreamWriter
 
-    ' Append: True keeps what earlier runs wrote and adds to it; False starts the file afresh.
+    ' The log opens in the current folder. Append: True keeps what earlier runs wrote and adds to
+    ' it; False starts the file afresh.
     Public Sub StartNewLog(FileName As String, Append As Boolean)
-        Writer = New StreamWriter(Path.Combine(Directory.GetCurrentDirectory, FileName), Append) With {.AutoFlush = True}
+        Writer = New StreamWriter(FileName, Append) With {.AutoFlush = True}
     End Sub
 
     ' Echo: True also writes the line to the console.
