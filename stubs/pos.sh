@@ -1,5 +1,5 @@
 #!/bin/sh
-# Stand-in POS terminal: runs the given command as POS01 of a restaurant whose waystation is this
+# Stand-in POS terminal: runs the given command on a POS of a restaurant whose waystation is this
 # machine. The host name is STORE-POS01 (or POS_HOSTNAME) in a UTS namespace of its own (root's
 # unshare -u); Xvfb gives a display when none is set; MONO_IOMAP=all lets Mono read the installer's
 # Windows paths; RESTAURANT_SUBNET=127.0.0 puts the waystation at 127.0.0.124, where a sample
