@@ -1,20 +1,17 @@
 ' Stand-in for the maker's LorreVexToolsLib SelectionsXMLLib, which no registry serves: reads and
 ' writes a selections file as section -> item -> field -> value, one element for each, e.g.
 ' <Selections Writer="..."><POSDetails><POS01><Scanner>True</Scanner></POS01></POSDetails></Selections>
-
 Public Class SelectionsXMLLib
 
     Public Function ReadSelections(FilePath As String) As Dictionary(Of String, SortedDictionary(Of String, SortedDictionary(Of String, String)))
         Dim Data As New Dictionary(Of String, SortedDictionary(Of String, SortedDictionary(Of String, String)))
         Using Reader As New StreamReader(FilePath)
             For Each Section As XElement In XDocument.Load(Reader).Root.Elements
-                Data(Section.Name.LocalName) = New SortedDictionary(Of String, SortedDictionary(Of String, String))
+                Dim Items As New SortedDictionary(Of String, SortedDictionary(Of String, String))
                 For Each Item As XElement In Section.Elements
-                    Data(Section.Name.LocalName)(Item.Name.LocalName) = New SortedDictionary(Of String, String)
-                    For Each Field As XElement In Item.Elements
-                        Data(Section.Name.LocalName)(Item.Name.LocalName)(Field.Name.LocalName) = Field.Value
-                    Next
+                    Items(Item.Name.LocalName) = New SortedDictionary(Of String, String)(Item.Elements.ToDictionary(Function(Field) Field.Name.LocalName, Function(Field) Field.Value))
                 Next
+                Data(Section.Name.LocalName) = Items
             Next
         End Using
         Return Data
