@@ -86,8 +86,9 @@ Public Class InstallerTests
     <Fact>
     Public Sub VersionWarning_NoCloses_YesShowsTheBarcode_NoBeepShowsWhy()
         Assert.Empty(Run(DialogResult.No, "BtnNext")(0))
-        Assert.Contains("Terminating...", File.ReadAllText(Log))
-        Assert.Contains("[FOOTER]", File.ReadAllText(Log))
+        Dim Text As String = File.ReadAllText(Log)
+        Assert.Contains("Terminating...", Text)
+        Assert.Contains("[FOOTER]", Text)
 
         Dim Screens = Run(DialogResult.Yes, "BtnNext", "BtnClose", "BtnClose")
         Assert.Equal("The scanner did not beep!" & vbLf & "The scanner beeped!" & vbLf & "Use the scanner to scan the barcode. Listen for the beep." & vbLf & "PbBarCode", Screens(0))
@@ -132,8 +133,9 @@ Public Class InstallerTests
         Try
             Dim Screens = Run(DialogResult.Yes, "BtnNext", "BtnNext", "BtnClose")
             Assert.StartsWith("Close" & vbLf & "The scanner driver has failed to install.", Screens(1))
-            Assert.Contains("[FATAL] The scanner driver could not be installed!", File.ReadAllText(Log))
-            Assert.Contains("[FOOTER]", File.ReadAllText(Log))
+            Dim Text As String = File.ReadAllText(Log)
+            Assert.Contains("[FATAL] The scanner driver could not be installed!", Text)
+            Assert.Contains("[FOOTER]", Text)
         Finally
             File.Move(Setup & ".away", Setup)
         End Try
