@@ -128,10 +128,14 @@ Public Class POSScannerInstaller
                     Try
 
                         Dim Proc As Process = Process.Start(startInfo)
+                        ' Both pipes are read while the installer waits, so that a long output
+                        ' cannot fill one and block setup.bat.
+                        Dim OutputRead As Threading.Tasks.Task(Of String) = Proc.StandardOutput.ReadToEndAsync
+                        Dim ErrorRead As Threading.Tasks.Task(Of String) = Proc.StandardError.ReadToEndAsync
                         Proc.WaitForExit()
 
                         Dim SR As StreamReader = Proc.StandardOutput
-                        Dim Output As String = SR.ReadToEnd
+                        Dim Output As String = OutputRead.Result
                         ' Relative paths resolve against the startup folder set in Load. The
                         ' StreamWriter overwrites the file left by any earlier run.
                         Dim SW As New StreamWriter("ScannerInstallerOutput.txt")
@@ -141,7 +145,7 @@ Public Class POSScannerInstaller
                         SR.Close()
 
                         Dim SR2 As StreamReader = Proc.StandardError
-                        Dim Err As String = SR2.ReadToEnd
+                        Dim Err As String = ErrorRead.Result
                         Dim SW2 As New StreamWriter("ScannerInstallerError.txt")
                         SW2.Write(Err)
                         SW2.Flush()

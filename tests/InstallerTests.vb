@@ -127,16 +127,24 @@ Public Class InstallerTests
     End Sub
 
     <Fact>
-    Public Sub Install_WithoutSetup_ShowsTheInstallFailedScreen()
+    Public Sub Install_KeepsOutputLongerThanAPipe_WithoutSetup_ShowsTheInstallFailedScreen()
         Dim Setup As String = Path.Combine(Application.StartupPath, "setup.bat")
         File.Move(Setup, Setup & ".away")
         Try
+            File.Copy(Setup & ".away", Setup)
+            File.AppendAllText(Setup, "seq 100000" & vbLf & "seq 100000 >&2" & vbLf)
+            Assert.Contains("I've Done It!", Run(DialogResult.Yes, "BtnNext", "BtnNext", "BtnNext", "BtnClose")(1))
+            Assert.EndsWith(vbLf & "100000" & vbLf, File.ReadAllText(Path.Combine(Application.StartupPath, "ScannerInstallerOutput.txt")))
+            Assert.EndsWith(vbLf & "100000" & vbLf, File.ReadAllText(Path.Combine(Application.StartupPath, "ScannerInstallerError.txt")))
+            File.Delete(Setup)
+
             Dim Screens = Run(DialogResult.Yes, "BtnNext", "BtnNext", "BtnClose")
             Assert.StartsWith("Close" & vbLf & "The scanner driver has failed to install.", Screens(1))
             Dim Text As String = File.ReadAllText(Log)
             Assert.Contains("[FATAL] The scanner driver could not be installed!", Text)
             Assert.Contains("[FOOTER]", Text)
         Finally
+            File.Delete(Setup)
             File.Move(Setup & ".away", Setup)
         End Try
     End Sub
