@@ -151,6 +151,8 @@ Public Class POSScannerInstaller
                         SW2.Flush()
                         SW2.Close()
                         SR2.Close()
+                        ' A failing setup.bat is a failed install; its output is kept above.
+                        If Proc.ExitCode <> 0 Then Throw New Exception("setup.bat exited with code " & Proc.ExitCode)
 
                         ' Next Step. Unplug the scanner
                         LogWriter.WriteInfoMessage("Installation Complete!", False)
