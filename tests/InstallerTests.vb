@@ -133,6 +133,7 @@ Public Class InstallerTests
         Try
             File.Copy(Setup & ".away", Setup)
             File.AppendAllText(Setup, "seq 100000" & vbLf & "seq 100000 >&2" & vbLf)
+            ' The run goes on to Close, which closes the installer's log before the next run opens it.
             Assert.Contains("I've Done It!", Run(DialogResult.Yes, "BtnNext", "BtnNext", "BtnNext", "BtnClose")(1))
             Assert.EndsWith(vbLf & "100000" & vbLf, File.ReadAllText(Path.Combine(Application.StartupPath, "ScannerInstallerOutput.txt")))
             Assert.EndsWith(vbLf & "100000" & vbLf, File.ReadAllText(Path.Combine(Application.StartupPath, "ScannerInstallerError.txt")))
