@@ -130,11 +130,10 @@ Public Class POSScannerInstaller
                         Dim Proc As Process = Process.Start(startInfo)
                         ' Both pipes are read while the installer waits, so that a long output
                         ' cannot fill one and block setup.bat.
-                        Dim OutputRead As Threading.Tasks.Task(Of String) = Proc.StandardOutput.ReadToEndAsync
-                        Dim ErrorRead As Threading.Tasks.Task(Of String) = Proc.StandardError.ReadToEndAsync
+                        Dim OutputRead As Task(Of String) = Proc.StandardOutput.ReadToEndAsync
+                        Dim ErrorRead As Task(Of String) = Proc.StandardError.ReadToEndAsync
                         Proc.WaitForExit()
 
-                        Dim SR As StreamReader = Proc.StandardOutput
                         Dim Output As String = OutputRead.Result
                         ' Relative paths resolve against the startup folder set in Load. The
                         ' StreamWriter overwrites the file left by any earlier run.
@@ -142,15 +141,14 @@ Public Class POSScannerInstaller
                         SW.Write(Output)
                         SW.Flush()
                         SW.Close()
-                        SR.Close()
+                        Proc.StandardOutput.Close()
 
-                        Dim SR2 As StreamReader = Proc.StandardError
                         Dim Err As String = ErrorRead.Result
                         Dim SW2 As New StreamWriter("ScannerInstallerError.txt")
                         SW2.Write(Err)
                         SW2.Flush()
                         SW2.Close()
-                        SR2.Close()
+                        Proc.StandardError.Close()
                         ' A failing setup.bat is a failed install; its output is kept above.
                         If Proc.ExitCode <> 0 Then Throw New Exception("setup.bat exited with code " & Proc.ExitCode)
 
