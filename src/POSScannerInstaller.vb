@@ -99,7 +99,7 @@ Public Class POSScannerInstaller
                 Application.DoEvents()
                 BtnNext.Enabled = False
                 BtnNext.Text = "...Please Wait..."
-                lblInstructions.Text = "Please wait while the scanner is installed." & vbNewLine & "When prompted, click " & Chr(34) & "Install" & Chr(34)
+                lblInstructions.Text = "Please wait while the scanner is installed." & vbNewLine & "When prompted, click " & ControlChars.Quote & "Install" & ControlChars.Quote
                 ' The height is doubled so the two-line instruction fits.
                 lblInstructions.Height *= 2
                 Application.DoEvents()
